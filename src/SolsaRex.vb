@@ -1,0 +1,892 @@
+Imports System.Data.SqlClient
+Imports System.Data.Odbc
+Imports System.Xml
+Imports System.Configuration
+Imports System.IO
+
+Public Class clsConfigMgr_Manager
+
+    Private m_blnUseGlobal As Boolean = True
+    Private m_ConfigDOM As Xml.XmlDocument = Nothing
+    Private m_ConfigFile As String = "C:\OBRANEXFramework\clsConfigMgr_XML.xml"
+    Private m_ConfigFilePrefix As String = String.Empty
+
+    Public Sub New()
+
+        ' Falls back to a bare file name, which resolves against the process's current directory.
+        If Not System.IO.File.Exists(m_ConfigFile) Then
+
+            m_ConfigFile = "ConfigMgr_Local.xml"
+
+        End If
+
+        LoadDOM()
+
+    End Sub
+
+    Public Sub New(ByVal ConfigFilePrefix As String)
+
+        m_ConfigFilePrefix = ConfigFilePrefix
+
+        If IO.File.Exists(_GlobalFilePathPrefixName(ConfigFilePrefix)) Then
+
+            m_ConfigFile = _GlobalFilePathPrefixName(ConfigFilePrefix)
+
+        Else
+            ' The prefix also goes in front of the local file name, e.g. prefix "Acct" gives
+            ' "AcctConfigMgr_Local.xml".
+            m_ConfigFile = ConfigFilePrefix & "ConfigMgr_Local.xml"
+        End If
+
+        LoadDOM()
+
+    End Sub
+
+    ''' <summary>
+    ''' With the flag False and no global file, LoadDOM throws rather than falling back to a local
+    ''' file. The copy only runs when the user file is absent, and File.Copy throws if the master
+    ''' file is missing.
+    ''' </summary>
+    Public Sub New(ByVal Use_Global_And_Create_If_Needed As Boolean, ByVal ConfigFilePrefix As String)
+
+        m_ConfigFilePrefix = ConfigFilePrefix
+
+        m_ConfigFile = _GlobalFilePathPrefixName(ConfigFilePrefix)
+
+        If Use_Global_And_Create_If_Needed = True Then
+            ' Create file.
+            If IO.File.Exists(m_ConfigFile) = False Then
+                IO.File.Copy("C:\OBRANEXFramework\Master_User_clsConfigMgr_XML.xml", m_ConfigFile)
+            End If
+        End If
+
+        LoadDOM()
+
+    End Sub
+
+
+    ''' <summary>
+    ''' The argument's value is never read; choosing this overload is what loads the master file, so
+    ''' True and False behave the same.
+    ''' </summary>
+    Public Sub New(ByVal Load_Master As Boolean)
+
+        m_ConfigFile = "C:\OBRANEXFramework\Master_User_clsConfigMgr_XML.xml"
+
+        LoadDOM()
+
+    End Sub
+
+    Private Function _GlobalFilePathPrefixName(ByVal ConfigFilePrefix As String) As String
+
+        ' For example, prefix "Acct" gives C:\OBRANEXFramework\AcctclsConfigMgr_XML.xml.
+        Return "C:\OBRANEXFramework\" & ConfigFilePrefix & "clsConfigMgr_XML.xml"
+
+    End Function
+
+
+    Public Sub Reconcile_Master_And_User_Config_File(ByVal AppName As String)
+        Dim blnMasterAdded As Boolean = False
+
+        Dim Config_Master As New clsConfigMgr(True, AppName)
+        Dim Config_User As New clsConfigMgr(AppName, m_ConfigFilePrefix)
+
+        ' An unknown application yields an empty mode here, which matches no Mode element, so
+        ' nothing gets added.
+        Dim strMode As String = GetConfigSectionCurrentMode(AppName)
+
+        ' Get both collections of keys and values into Hash Tables.
+        Dim Master_Hash As Hashtable = Config_Master.GetPropertyList
+        Dim User_Hash As Hashtable = Config_User.GetPropertyList
+
+        ' Go through the Master list and if the User list does not have an
+        ' item then, add to the User list.
+
+        ' Parse and initialize
+        Dim entryAdded As DictionaryEntry
+        ' Only keys missing from the user list are added; values of keys present in both are never
+        ' overwritten. New entries go into this instance's document under the application's
+        ' current mode, not into Config_User.
+        For Each entryAdded In Master_Hash
+            ' if user list does not have item, add.
+            If User_Hash.ContainsKey(entryAdded.Key) = False Then
+                ' add item.
+                AddProperty(AppName, strMode, CType(entryAdded.Key, String), CType(entryAdded.Value, String))
+                ' toggle flag.
+                blnMasterAdded = True
+            End If
+        Next
+
+        ' AddProperty does nothing when the application or current mode is absent from this file,
+        ' but the flag is still set, so Save can run with no real change.
+        If blnMasterAdded = True Then
+            ' Save to persist added items.
+            Save()
+        End If
+
+    End Sub
+
+    Public Function GetConfigSectionList() As System.Collections.Generic.List(Of String)
+
+
+        Dim xnodes As XmlNodeList = Nothing
+        Dim strList As New List(Of String)
+
+        ' Paths are relative to the root element, so the file must nest Configuration/Applications
+        ' directly under it. Every Application needs a Name attribute, or this loop throws.
+        xnodes = m_ConfigDOM.DocumentElement.SelectNodes("Configuration/Applications/Application")
+        If xnodes.Count > 0 Then
+            ' Add application to list
+            For Each xnode As XmlNode In xnodes
+                strList.Add(xnode.Attributes("Name").InnerText)
+            Next
+        End If
+        Return strList
+
+    End Function
+
+    Public Function GetConfigSectionModes(ByVal pstrApplication As String) As System.Collections.Generic.List(Of String)
+
+        Dim xnodes As XmlNodeList = Nothing
+        Dim strList As New List(Of String)
+
+        ' Names match case-insensitively only for A to Z, since translate lowers the stored name
+        ' and ToLower lowers the argument. The argument is placed inside a single-quoted XPath
+        ' literal, so a name containing an apostrophe makes the expression invalid and SelectNodes
+        ' throws.
+        xnodes = m_ConfigDOM.DocumentElement.SelectNodes("Configuration/Applications/Application[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrApplication.ToLower & "']/Modes/Mode")
+        If xnodes.Count > 0 Then
+            ' Add mode to list
+            For Each xnode As XmlNode In xnodes
+                strList.Add(xnode.Attributes("Name").InnerText)
+            Next
+        End If
+        Return strList
+
+    End Function
+
+    Public Function GetConfigSectionModeProperties(ByVal pstrApplication As String, ByVal pstrMode As String) As System.Collections.Generic.List(Of String)
+
+        Dim xnodes As XmlNodeList = Nothing
+        Dim strList As New List(Of String)
+
+        xnodes = m_ConfigDOM.DocumentElement.SelectNodes("Configuration/Applications/Application[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrApplication.ToLower & "']/Modes/Mode[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrMode.ToLower & "']/Properties/Property")
+        If xnodes.Count > 0 Then
+            ' Add property to list
+            For Each xnode As XmlNode In xnodes
+                strList.Add(xnode.Attributes("Name").InnerText)
+            Next
+        End If
+
+        Return strList
+
+    End Function
+
+    Public Function GetConfigSectionModePropertyValue(ByVal pstrApplication As String, ByVal pstrMode As String, ByVal pstrProperty As String) As String
+
+        Dim xnode As XmlNode = Nothing
+
+        ' Returns an empty string for a missing application, mode, property or Value attribute, so
+        ' callers cannot tell an absent setting from an empty one. With duplicate names the first
+        ' in document order wins.
+        xnode = m_ConfigDOM.DocumentElement.SelectSingleNode("Configuration/Applications/Application[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrApplication.ToLower & "']/Modes/Mode[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrMode.ToLower & "']/Properties/Property[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrProperty.ToLower & "']")
+        If xnode IsNot Nothing AndAlso xnode.Attributes("Value") IsNot Nothing Then
+            Return xnode.Attributes("Value").InnerText
+        Else
+            Return String.Empty
+        End If
+
+    End Function
+
+    Public Function GetConfigSectionCurrentMode(ByVal pstrApplication As String) As String
+
+        Dim xnode As XmlNode = Nothing
+        Dim strMode As String = String.Empty
+
+        xnode = m_ConfigDOM.DocumentElement.SelectSingleNode("Configuration/Applications/Application[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrApplication.ToLower & "']")
+        If Not xnode Is Nothing Then
+            ' A matched Application must carry a Mode attribute; an unknown application yields an
+            ' empty string.
+            strMode = xnode.Attributes("Mode").InnerText
+        End If
+        Return strMode
+
+    End Function
+
+    ''' <summary>
+    ''' Loads only once per instance; a missing or malformed file throws out of the constructor.
+    ''' </summary>
+    Private Sub LoadDOM()
+
+        If m_ConfigDOM Is Nothing Then
+            m_ConfigDOM = New XmlDocument
+            m_ConfigDOM.Load(m_ConfigFile)
+        End If
+
+    End Sub
+
+    Public Sub AddConfigSection(ByVal pstrApplication As String, ByVal pstrMode As String)
+
+        Dim ndNew As XmlNode = Nothing
+        Dim ndAppNode As XmlNode = Nothing
+        Dim ndModeNode As XmlNode = Nothing
+        Dim ndPropertyNode As XmlNode = Nothing
+        Dim ndXMLAttribute As XmlAttribute = Nothing
+        Dim ndModesNode As XmlNode = Nothing
+
+        ' Configuration/Applications must already exist under the root element; a new Application
+        ' is appended there.
+        ndAppNode = m_ConfigDOM.DocumentElement.SelectSingleNode("Configuration/Applications")
+        ' The lookup is case-insensitive, so an existing application with different casing gets
+        ' the new mode rather than a second Application element.
+        ndNew = m_ConfigDOM.DocumentElement.SelectSingleNode("Configuration/Applications/Application[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrApplication.ToLower & "']")
+
+        ' Add Application
+        If ndNew Is Nothing Then
+            ' Create new application 
+
+            ' Add Application Node
+            ndNew = m_ConfigDOM.CreateNode(XmlNodeType.Element, "Application", m_ConfigDOM.NamespaceURI)
+            ndXMLAttribute = m_ConfigDOM.CreateAttribute("Name")
+            ndXMLAttribute.InnerText = pstrApplication
+            ndNew.Attributes.Append(ndXMLAttribute)
+            ' A new application starts with the given mode as its current mode.
+            ndXMLAttribute = m_ConfigDOM.CreateAttribute("Mode")
+            ndXMLAttribute.InnerText = pstrMode
+            ndNew.Attributes.Append(ndXMLAttribute)
+
+            ' Add Modes
+            ndModeNode = m_ConfigDOM.CreateNode(XmlNodeType.Element, "Modes", m_ConfigDOM.NamespaceURI)
+            ndNew.AppendChild(ndModeNode)
+            ndModesNode = ndNew.SelectSingleNode("Modes")
+
+            ' Add Mode
+            ndModeNode = m_ConfigDOM.CreateNode(XmlNodeType.Element, "Mode", m_ConfigDOM.NamespaceURI)
+            ndXMLAttribute = m_ConfigDOM.CreateAttribute("Name")
+            ndXMLAttribute.InnerText = pstrMode
+            ndModeNode.Attributes.Append(ndXMLAttribute)
+            ndModesNode.AppendChild(ndModeNode)
+            ' Only one Mode exists under the new application, so this finds the one just added.
+            ndModesNode = ndNew.SelectSingleNode("Modes/Mode")
+            ' Add properties
+
+            ndPropertyNode = m_ConfigDOM.CreateNode(XmlNodeType.Element, "Properties", m_ConfigDOM.NamespaceURI)
+            ndModesNode.AppendChild(ndPropertyNode)
+
+            ' Append MainNode to root node
+            ndAppNode.AppendChild(ndNew)
+
+        Else    ' Required Application node exists so add Mode
+
+            ' Add Modes
+            ndModesNode = ndNew.SelectSingleNode("Modes")
+
+            ' Add Mode
+            ndModeNode = m_ConfigDOM.CreateNode(XmlNodeType.Element, "Mode", m_ConfigDOM.NamespaceURI)
+            ' Nothing checks whether this mode already exists. Adding it twice leaves two Mode
+            ' elements, and lookups find only the first. The application's Modes element must
+            ' already exist.
+            ndXMLAttribute = m_ConfigDOM.CreateAttribute("Name")
+            ndXMLAttribute.InnerText = pstrMode
+            ndModeNode.Attributes.Append(ndXMLAttribute)
+            ndModesNode.AppendChild(ndModeNode)
+            ndModesNode = ndModeNode
+
+            ' Add properties Node
+            ndPropertyNode = m_ConfigDOM.CreateNode(XmlNodeType.Element, "Properties", m_ConfigDOM.NamespaceURI)
+            ndModesNode.AppendChild(ndPropertyNode)
+
+        End If
+
+    End Sub
+
+    Public Sub SetConfigSectionMode(ByVal pstrApplication As String, ByVal pstrMode As String)
+
+        Dim xnode As XmlNode = Nothing
+
+        xnode = m_ConfigDOM.DocumentElement.SelectSingleNode("Configuration/Applications/Application[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrApplication.ToLower & "']")
+
+        If xnode IsNot Nothing Then
+
+            ' The mode is set without checking that a matching Mode element exists. Property
+            ' lookups against an unknown mode then return empty strings.
+            xnode.Attributes("Mode").InnerText = pstrMode
+
+        End If
+
+    End Sub
+
+    Public Sub SetPropertyValue(ByVal pstrApplication As String, ByVal pstrMode As String, ByVal pstrProperty As String, ByVal pstrValue As String)
+
+        Dim xnode As XmlNode = Nothing
+        Dim xmodenode As XmlNode = Nothing
+        Dim xpropertynode As XmlNode = Nothing
+
+        xnode = m_ConfigDOM.DocumentElement.SelectSingleNode("Configuration/Applications/Application[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrApplication.ToLower & "']")
+        ' Does nothing when the application or mode is missing; only the property itself is
+        ' created on demand.
+        If xnode IsNot Nothing Then
+
+            xmodenode = xnode.SelectSingleNode("Modes/Mode[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrMode.ToLower & "']")
+
+            If xmodenode IsNot Nothing Then
+
+                xpropertynode = xmodenode.SelectSingleNode("Properties/Property[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrProperty.ToLower & "']")
+                If xpropertynode IsNot Nothing Then
+
+                    ' An existing property must carry a Value attribute.
+                    xpropertynode.Attributes("Value").InnerText = pstrValue
+
+                Else    ' Does not exist so add
+
+                    ' Matching is case-insensitive, so an existing property keeps its stored name
+                    ' casing; only a new name is added.
+                    AddProperty(pstrApplication, pstrMode, pstrProperty, pstrValue)
+
+                End If
+            End If
+
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Does not check for an existing property of the same name, so calling it directly can create
+    ''' duplicates; SetPropertyValue and Reconcile check first. Does nothing when the application,
+    ''' mode or Properties element is missing.
+    ''' </summary>
+    Public Sub AddProperty(ByVal pstrApplication As String, ByVal pstrMode As String, ByVal pstrProperty As String, ByVal pstrValue As String)
+
+        Dim xnode As XmlNode = Nothing
+        Dim xmodenode As XmlNode = Nothing
+        Dim xpropertiesnode As XmlNode = Nothing
+        Dim xpropertynode As XmlNode = Nothing
+        Dim xdummynode As XmlNode = Nothing
+        Dim ndXMLAttribute As XmlAttribute = Nothing
+
+        xnode = m_ConfigDOM.DocumentElement.SelectSingleNode("Configuration/Applications/Application[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrApplication.ToLower & "']")
+
+        ' Does application exist ?
+        If xnode IsNot Nothing Then
+
+            xmodenode = xnode.SelectSingleNode("Modes/Mode[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrMode.ToLower & "']")
+
+            'Does Mode exist ?
+            If xmodenode IsNot Nothing Then
+
+                'Get Properties Node
+                xpropertiesnode = xmodenode.SelectSingleNode("Properties")
+
+                ' Does Properties node exist?
+                If xpropertiesnode IsNot Nothing Then
+
+                    ' Create Property Node
+                    xpropertynode = m_ConfigDOM.CreateNode(XmlNodeType.Element, "Property", m_ConfigDOM.NamespaceURI)
+
+                    ' Add Name attribte
+                    ndXMLAttribute = m_ConfigDOM.CreateAttribute("Name")
+                    ndXMLAttribute.InnerText = pstrProperty
+                    xpropertynode.Attributes.Append(ndXMLAttribute)
+
+                    ' Add Value attribute
+                    ndXMLAttribute = m_ConfigDOM.CreateAttribute("Value")
+                    ndXMLAttribute.InnerText = pstrValue
+                    xpropertynode.Attributes.Append(ndXMLAttribute)
+
+                    ' Add Dummy node to fix XML bug
+                    xdummynode = m_ConfigDOM.CreateNode(XmlNodeType.Text, "empty_text_node", m_ConfigDOM.NamespaceURI)
+                    xpropertynode.AppendChild(xdummynode)
+
+                    ' Add property.
+                    xpropertiesnode.AppendChild(xpropertynode)
+
+                End If
+
+            End If
+
+        End If
+
+    End Sub
+
+    Public Sub DeleteProperty(ByVal pstrApplication As String, ByVal pstrMode As String, ByVal pstrProperty As String)
+
+        Dim xnode As XmlNode = Nothing
+        Dim xmodenode As XmlNode = Nothing
+        Dim xpropertiesnode As XmlNode = Nothing
+        Dim xpropertynode As XmlNode = Nothing
+
+        xnode = m_ConfigDOM.DocumentElement.SelectSingleNode("Configuration/Applications/Application[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrApplication.ToLower & "']")
+
+        ' Does application exist ?
+        If Not xnode Is Nothing Then
+
+            xmodenode = xnode.SelectSingleNode("Modes/Mode[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrMode.ToLower & "']")
+
+            'Does Mode exist ?
+            If Not xmodenode Is Nothing Then
+
+                'Get Properties Node
+                xpropertiesnode = xmodenode.SelectSingleNode("Properties")
+
+                ' Does property exist?
+                xpropertynode = xmodenode.SelectSingleNode("Properties/Property[translate(@Name, 'ABCDEFGHIJKLMNOPQRSTUVWXYZ', 'abcdefghijklmnopqrstuvwxyz')='" & pstrProperty.ToLower & "']")
+
+                ' Only the first matching property is removed; other properties with the same name
+                ' remain.
+                If (Not xpropertynode Is Nothing) AndAlso (Not xpropertiesnode Is Nothing) Then
+                    ' Property exists so delete it.
+                    xpropertiesnode.RemoveChild(xpropertynode)
+                Else    ' Property does not exist, nothing to delete so go on to something else.
+                End If
+            Else    ' Mode does not exist so nothing to do.
+            End If
+        Else    ' Application does not exist so nothing to to.
+        End If
+
+
+    End Sub
+
+    ''' <summary>
+    ''' Overwrites the same file that was loaded, indented and without an XML declaration. Only
+    ''' Property elements with no children at all get a text node, which includes those loaded as
+    ''' self-closing tags.
+    ''' </summary>
+    Public Sub Save()
+
+        Dim xnodes As XmlNodeList = Nothing
+        Dim ndDummyNode As XmlNode = Nothing
+
+        If m_ConfigDOM IsNot Nothing Then
+
+            ' Get properties for save.
+            xnodes = m_ConfigDOM.DocumentElement.SelectNodes("Configuration/Applications/Application/Modes/Mode/Properties/Property")
+
+            ' Do we have a prooperty?
+            For Each xnode As XmlNode In xnodes
+                ' Property without Dummy node so create it.
+                If xnode.ChildNodes.Count = 0 Then
+                    ' Add Dummy node to fix XML bug of not writing parent node with blank children.
+                    ndDummyNode = m_ConfigDOM.CreateNode(XmlNodeType.Text, "empty_text_node", m_ConfigDOM.NamespaceURI)
+                    xnode.AppendChild(ndDummyNode)
+                End If
+            Next
+
+            Dim settings As XmlWriterSettings = New XmlWriterSettings()
+            settings.Indent = True
+            settings.NewLineOnAttributes = False
+            settings.OmitXmlDeclaration = True
+
+            Using writer As XmlWriter = XmlWriter.Create(m_ConfigFile, settings)
+                m_ConfigDOM.Save(writer)
+            End Using
+
+        End If
+
+    End Sub
+
+End Class
+
+Public Class clsDatabaseAccess
+
+    Dim pstrDataBaseName As String
+    Dim pstrServerName As String
+    Dim pstrUserID As String
+    Dim pstrPWD As String
+    Dim pstrProviderType As String
+    Dim pstrDSN As String
+
+    Dim pstrCommandTimeout As String = String.Empty
+
+    '=============================================================================================
+    'Sub: New(byval pstrDBSpec as string)
+    'Purpose: To instantiate the object and get base properties
+    Public Sub New(ByVal pstrDBSpec As String)
+        MyBase.New()
+        Dim objConfig As clsConfigMgr
+
+        objConfig = New clsConfigMgr(pstrDBSpec)
+
+        pstrDataBaseName = objConfig.GetProperty("DB_Name")
+        pstrServerName = objConfig.GetProperty("Server_Name")
+        pstrUserID = objConfig.GetProperty("UserID")
+        pstrPWD = objConfig.GetProperty("Password")
+        pstrProviderType = objConfig.GetProperty("Provider_Type")
+        pstrDSN = objConfig.GetProperty("DSN")
+        pstrCommandTimeout = objConfig.GetProperty("CommandTimeout")
+        ' CInt is applied later, when each command runs, so a non-numeric setting fails there
+        ' rather than here.
+        If pstrCommandTimeout.Length = 0 Then pstrCommandTimeout = "30" 'Default to a timeout for a query of 30 seconds
+
+        objConfig = Nothing
+
+    End Sub
+    '=============================================================================================
+
+    '=============================================================================================
+    'Function:  getConnectionString() as string
+    'Purpose:  To acquire the Db connection string
+    Private Function getConnectionString() As String
+
+        ' The string follows Provider_Type, not which connection method is called, so
+        ' getSQLDBConnection and getODBCDBConnection only work when they match the configured
+        ' provider. Both return unopened connections that the caller must open and dispose.
+        Try
+
+            'Let's construct the appropriate connection string based on info we have
+            Select Case pstrProviderType
+                ' Provider_Type must be exactly "ODBC", case-sensitive. Any other value, including
+                ' empty, builds a SqlClient string from server, database and credentials.
+                Case "ODBC"
+                    Return "DSN=" & pstrDSN & ";" & _
+                                "UID=" & pstrUserID & ";" & _
+                                "PWD=" & pstrPWD & ";"
+                Case Else
+                    Return "Data Source=" & pstrServerName & "; " & _
+                             "Initial Catalog=" & pstrDataBaseName & "; " &
+                             "User ID=" & pstrUserID & "; " &
+                             "Password=" & pstrPWD & "; " &
+                             "persist security info=True;"
+            End Select
+
+        Catch ex As Exception
+
+            'We coudn't build the connection string, so let's throw an error
+            getConnectionString = ""
+            Throw
+
+        End Try
+
+    End Function
+    '=============================================================================================
+
+    '=============================================================================================
+    'Function:  getSQLDBConnection()  as SQLConnection
+    'Purpose:  To acquire a DB connection to a SQL DB
+    Public Function getSQLDBConnection() As SqlConnection
+
+        'Create a connection object
+        Return New SqlConnection(getConnectionString)
+
+    End Function
+    '=============================================================================================
+
+    '=============================================================================================
+    'Function:  getODBCDBConnection()  as OdbcConnection
+    'Purpose:  To acquire a DB connection to a non-SQL DB (Access, mySQL, etc)
+    Public Function getODBCDBConnection() As OdbcConnection
+
+        'Create a connection object
+        Return New OdbcConnection(getConnectionString)
+
+    End Function
+    '=============================================================================================
+
+    Public Function getDataTable(ByVal cmdString As String) As DataTable
+
+        Dim sa(0, 1) As String
+        sa(0, 0) = cmdString
+        sa(0, 1) = "Table1"
+        Dim dsTemp As DataSet = _getDataSet(sa)
+        ' This is the first table of the result. A command that returns no result set creates no
+        ' table, and Tables(0) then throws.
+        Return dsTemp.Tables(dsTemp.Tables(0).TableName)
+
+    End Function
+
+    Public Function getDataSet(ByVal cmdString As String) As DataSet
+
+        Dim sa(0, 1) As String
+        sa(0, 0) = cmdString
+        sa(0, 1) = "Table1"
+        Return _getDataSet(sa)
+
+    End Function
+
+    Public Function getDataSet(ByVal cmdString As String, ByVal strTableName As String) As DataSet
+
+        Dim sa(0, 1) As String
+        sa(0, 0) = cmdString
+        sa(0, 1) = strTableName
+        Return _getDataSet(sa)
+
+    End Function
+
+    Public Function getDataSet(ByVal arrTableSelects(,) As String) As DataSet
+        Return _getDataSet(arrTableSelects)
+    End Function
+
+    Private Function _getDataSet(ByVal arrSelectSpecs(,) As String) As DataSet
+
+        Dim dsTemp As New DataSet
+        Try
+
+            'Let's start by determinng the Db provider type
+
+            If (pstrProviderType <> "ODBC") Then
+
+                ' The adapter opens and closes the connection itself during Fill, so it is not
+                ' opened here.
+                Dim cnSQL As New SqlConnection(getConnectionString)
+                Dim cmd As SqlCommand = cnSQL.CreateCommand()
+                cmd.CommandType = CommandType.Text
+                cmd.CommandTimeout = CInt(pstrCommandTimeout)
+
+                'Build the table schema so we have a dataset model to work with
+                Dim da As New SqlDataAdapter
+                da.SelectCommand = cmd
+
+                Dim i As Integer
+                For i = 0 To UBound(arrSelectSpecs, 1)
+                    ' Rows with blank command text are skipped and create no table.
+                    If (arrSelectSpecs(i, 0) <> "") Then    'check for blank command text
+                        cmd.CommandText = arrSelectSpecs(i, 0)
+                        If (arrSelectSpecs(i, 1) = "") Then
+                            ' The generated name is written back into the caller's array, since an
+                            ' array passed ByVal is still the same array. For example, a blank
+                            ' name in row 2 becomes "Table3".
+                            arrSelectSpecs(i, 1) = "Table" & (i + 1).ToString
+                        End If
+                        da.Fill(dsTemp, arrSelectSpecs(i, 1))
+                        ' PropertyCollection.Add throws on a duplicate key. If two rows name the
+                        ' same table, the second Fill merges into that table and then this line
+                        ' fails.
+                        dsTemp.Tables(arrSelectSpecs(i, 1)).ExtendedProperties.Add("SqlSelect", cmd.CommandText)
+                    End If
+                Next
+
+            Else
+                Dim cnODBC As New OdbcConnection(getConnectionString)
+                Dim cmd As OdbcCommand = cnODBC.CreateCommand()
+                ' The CommandTimeout setting is applied only on the SqlClient path; ODBC commands
+                ' keep the provider default.
+                cmd.CommandType = CommandType.Text
+
+                'Build the table schema so we have a dataset model to work with
+                Dim da As New OdbcDataAdapter
+                da.SelectCommand = cmd
+
+                Dim i As Integer
+                For i = 0 To UBound(arrSelectSpecs, 1)
+                    If (arrSelectSpecs(i, 0) <> "") Then    'check for blank command text
+                        cmd.CommandText = arrSelectSpecs(i, 0)
+                        If (arrSelectSpecs(i, 1) = "") Then
+                            arrSelectSpecs(i, 1) = "Table" & (i + 1).ToString
+                        End If
+                        da.Fill(dsTemp, arrSelectSpecs(i, 1))
+                        dsTemp.Tables(arrSelectSpecs(i, 1)).ExtendedProperties.Add("SqlSelect", cmd.CommandText)
+                    End If
+                Next
+
+            End If
+
+            'return the dataset
+            Return dsTemp
+
+        Catch ex As Exception
+
+            ' Exceptions propagate unchanged; callers never receive Nothing.
+            _getDataSet = Nothing
+            Throw
+
+        End Try
+
+    End Function
+
+    Public Function getSpDataSet(ByVal pcmdSQL As SqlCommand) As DataSet
+        Return _getSpDataSet(pcmdSQL)
+    End Function
+
+    Public Function getSpDataSet(ByVal pcmdSQL As SqlCommand, ByVal pstrTableName As String) As DataSet
+        Return _getSpDataSet(pcmdSQL, pstrTableName)
+    End Function
+
+    Public Function getSpDataSet(ByVal pcmdSQL As SqlCommand, ByVal pstrTableName As String, ByVal blnCommandTypeIsSP As Boolean) As DataSet
+        Return _getSpDataSet(pcmdSQL, pstrTableName, blnCommandTypeIsSP)
+    End Function
+
+    Public Function getSpDataSet(ByVal pcmdSQL As SqlCommand, ByVal blnCommandTypeIsSP As Boolean) As DataSet
+        ' The table name falls back to "Table1".
+        Return _getSpDataSet(pcmdSQL, , blnCommandTypeIsSP)
+    End Function
+
+    Private Function _getSpDataSet(ByVal pcmdSQL As SqlCommand, _
+                                           Optional ByVal pstrTableName As String = "Table1", _
+                                           Optional ByVal blnCommandTypeIsSP As Boolean = True) As DataSet
+
+        Dim dsTemp As New DataSet
+        Try
+
+            Dim cnSQL As New SqlConnection(getConnectionString)
+
+            ' The caller's command is changed in place: its connection, timeout and command type
+            ' are overwritten. The adapter opens and closes the connection during Fill.
+            pcmdSQL.Connection = cnSQL
+
+            pcmdSQL.CommandTimeout = CInt(pstrCommandTimeout)
+            'Set the type of command
+            If blnCommandTypeIsSP = True Then
+                pcmdSQL.CommandType = CommandType.StoredProcedure
+            Else
+                pcmdSQL.CommandType = CommandType.Text
+            End If
+
+            'Build the table schema so we have a dataset model to work with
+            Dim da As New SqlDataAdapter
+            da.SelectCommand = pcmdSQL
+
+            da.Fill(dsTemp, pstrTableName)
+            Return dsTemp
+
+        Catch ex As Exception
+
+            _getSpDataSet = Nothing
+            Throw
+
+        End Try
+
+    End Function
+
+    Public Function updateDataSet(ByVal ds As DataSet) As Integer
+        Return _updateDataSet(ds)
+    End Function
+
+    Private Function _updateDataSet(ByVal ds As DataSet) As Integer
+
+        'See if dataset contains DataChanges before attempting any action
+        If ds.HasChanges() = False Then Return 1 'if no changes to submit, do a success return value
+
+        ' If we do have changes, we need to identify the provider type for processing
+        Try
+
+            If pstrProviderType <> "ODBC" Then
+
+                Dim cnSQL As New SqlConnection(getConnectionString)
+                cnSQL.Open() 'We need to open the connection first, then attach it to the data adapter
+                Dim da As New SqlDataAdapter
+
+                'Must also add the connection specification to the destination table also
+                For Each dtable As DataTable In ds.Tables
+                    ' Each table's SqlSelect property, set by _getDataSet, is what lets the
+                    ' command builder regenerate insert, update and delete commands. A table
+                    ' filled any other way, including by getSpDataSet, carries none. The select
+                    ' must return a primary key or unique column for update and delete commands to
+                    ' be built.
+                    da.SelectCommand = New SqlCommand(dtable.ExtendedProperties.Item("SqlSelect"), cnSQL)
+                    Dim cb As New SqlCommandBuilder(da)
+                    da.Update(ds, dtable.TableName)
+                Next
+
+                cnSQL.Close()          ' Make sure to close the connection when finished
+
+            Else
+
+                Dim cnODBC As New OdbcConnection(getConnectionString)
+                cnODBC.Open() 'We need to open the connection first, then attach it to the data adapter
+                Dim da As New OdbcDataAdapter
+
+                'Must also add the connection specification to the destination table also
+                For Each dtable As DataTable In ds.Tables
+                    da.SelectCommand = New OdbcCommand(dtable.ExtendedProperties.Item("SqlSelect"), cnODBC)
+                    Dim cb As New OdbcCommandBuilder(da)
+                    da.Update(ds, dtable.TableName)
+                Next
+
+                cnODBC.Close()          ' Make sure to close the connection when finished
+
+            End If
+
+            Return 1
+
+        Catch ex As Exception
+
+            _updateDataSet = 0
+            Throw
+
+        End Try
+
+    End Function
+    '=============================================================================================
+
+    '=============================================================================================
+    'Sub: execStoredProc(ByRef pcmdSQL As SqlCommand)
+    'Purpose: To execute a pre-built store procedure with parameters on a new sql connection
+    '             This variation presumes that you know what you're doing when presenting the command
+    '             object, so no troubleshooting is given, and, the command object is returned with
+    '             any output parameter values you may need                
+    Public Overridable Sub execStoredProc(ByRef pcmdSQL As SqlCommand)
+        _execStoredProc(pcmdSQL)
+    End Sub
+
+    Private Sub _execStoredProc(ByRef pcmdSQL As SqlCommand)
+        Try
+
+            Dim cnSQL As New SqlConnection(getConnectionString)
+
+            pcmdSQL.Connection = cnSQL
+
+            ' Any CommandType the caller set is overwritten. Output parameter values are readable
+            ' on the caller's command after this returns.
+            pcmdSQL.CommandType = CommandType.StoredProcedure
+            pcmdSQL.CommandTimeout = CInt(pstrCommandTimeout)
+
+            cnSQL.Open()
+            pcmdSQL.ExecuteNonQuery()
+            cnSQL.Close()
+
+        Catch ex As Exception
+
+            Throw
+
+        End Try
+    End Sub
+    '=============================================================================================
+
+    '=============================================================================================
+    'Function: execSQLStmt(ByVal pstrSQLStmt As String) As Integer
+    'Purpose: To execute a simple, and usually short, SQL statement and return the number
+    '             of rows affected
+    Public Function execSQLStmt(ByVal pstrSQLStmt As String) As Integer
+        Return _execSQLStmt(pstrSQLStmt)
+    End Function
+
+    Private Function _execSQLStmt(ByVal pstrSQLStmt As String) As Integer
+
+        Try
+            Dim intResult As Integer
+
+            If (pstrProviderType <> "ODBC") Then
+                Dim cnSQL As New SqlConnection(getConnectionString)
+                Dim cmd As SqlCommand = cnSQL.CreateCommand()
+
+                cmd.CommandType = CommandType.Text
+                cmd.CommandText = pstrSQLStmt
+                cmd.CommandTimeout = CInt(pstrCommandTimeout)
+                cnSQL.Open()
+                ' ExecuteNonQuery returns -1 for statements that report no row count, such as DDL.
+                intResult = cmd.ExecuteNonQuery
+                cnSQL.Close()
+
+            Else
+                Dim cnODBC As New OdbcConnection(getConnectionString)
+                Dim cmd As OdbcCommand = cnODBC.CreateCommand()
+
+                cmd.CommandType = CommandType.Text
+                cmd.CommandText = pstrSQLStmt
+                ' No timeout is set on the ODBC path, so the provider default applies.
+                cnODBC.Open()
+                intResult = cmd.ExecuteNonQuery
+                cnODBC.Close()
+
+            End If
+
+            Return intResult
+
+        Catch ex As Exception
+
+            Throw
+
+        End Try
+    End Function
+    '=============================================================================================
+
+End Class
