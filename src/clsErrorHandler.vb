@@ -153,7 +153,7 @@ Public Class clsErrorHandler
         '   Event Log Error -- options 1, 2, 4, 6 [1+1 first digit = 2]
         If ErrOption >= 1 Then
             objEventLog = New clsEventLog
-            If Not objEventLog.WriteToEventLog(strCustomMsg & ex.ToString, cstrAppName, EventLogEntryType.Error) Then
+            If Not objEventLog.WriteToEventLog(strCustomMsg & ex.ToString, cstrAppName, EventLogEntryType.Error, cstrEventLogName) Then
                 strErrMsg &= "writeEvent Error;  "
             End If
             ErrOption = ErrOption - 1

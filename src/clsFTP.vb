@@ -650,6 +650,7 @@ Public Class clsFTP
 
         sTmp = m_sRemoteHost.Replace("/", "")
         sTmp = m_sRemoteHost.Replace("\", "")
+        sTmp &= ":" & m_iRemotePort
 
         Dim sTmp2 As String
 

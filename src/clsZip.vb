@@ -169,11 +169,11 @@ Public Class clsZip
 
     End Sub
     Private Function _getExtractPath(ByVal baseDir As String, ByVal outFileName As String) As String
-        Dim fullBase As String = GetFullPath(baseDir & "\")
+        Dim fullBase As String = GetFullPath(baseDir & DirectorySeparatorChar)
         If Not fullBase.EndsWith(DirectorySeparatorChar.ToString()) Then
             fullBase &= DirectorySeparatorChar
         End If
-        Dim fullTarget As String = GetFullPath(baseDir & "\" & outFileName)
+        Dim fullTarget As String = GetFullPath(baseDir & DirectorySeparatorChar & outFileName)
         ' The separator added above stops "C:\out" from prefix-matching "C:\out2\x". Any entry
         ' whose full path leaves baseDir, for example through "..", is refused.
         If Not fullTarget.StartsWith(fullBase, StringComparison.OrdinalIgnoreCase) Then
