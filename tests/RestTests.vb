@@ -24,6 +24,7 @@ Public Class RestTests
                                 If itemRange IsNot Nothing Then ctx.Response.AddHeader("Item-Range", itemRange)
                                 Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(reply)
                                 ctx.Response.ContentLength64 = bytes.Length
+                                ctx.Response.KeepAlive = False
                                 ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
                                 ctx.Response.Close()
                                 Return got
