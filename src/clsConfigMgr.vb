@@ -61,9 +61,7 @@ Public Class clsConfigMgr
         Dim strMode As String = m_Manager.GetConfigSectionCurrentMode(m_strApplication)
 
         For Each strProperty As String In m_Manager.GetConfigSectionModeProperties(m_strApplication, strMode)
-            If Not htList.ContainsKey(strProperty) Then
-                htList.Add(strProperty, m_Manager.GetConfigSectionModePropertyValue(m_strApplication, strMode, strProperty))
-            End If
+            htList(strProperty) = m_Manager.GetConfigSectionModePropertyValue(m_strApplication, strMode, strProperty)
         Next
         Return htList
 
