@@ -139,9 +139,9 @@ Public Class clsSMTPEmail
                      ByVal Filename As String) As Boolean
 
 
-        Dim objMailMessage As MailMessage
+        Dim objMailMessage As MailMessage = Nothing
         Dim objFrom As MailAddress
-        Dim objSmtpClient As SmtpClient
+        Dim objSmtpClient As SmtpClient = Nothing
         'ToAddress may contain one or more email addresses separated by ";"
 
         Try
@@ -233,11 +233,10 @@ Public Class clsSMTPEmail
                         ' wait a random time, log the error and retry
                         Dim ra As System.Random = New System.Random
                         ' The wait comes before logging, and it also runs after the final failed
-                        ' attempt. Random.Next needs MinWaitAttempt no greater than
-                        ' MaxWaitAttempt, and the wait is at least min but below max. With 2
-                        ' servers and 10 attempts, a total failure takes 20 waits of 5 to 10
-                        ' seconds each.
-                        System.Threading.Thread.Sleep(ra.Next(cintMinWaitAttempt, cintMaxWaitAttempt))
+                        ' attempt. The wait is at least min but below max; a max below min waits
+                        ' exactly min. With 2 servers and 10 attempts, a total failure takes 20
+                        ' waits of 5 to 10 seconds each.
+                        System.Threading.Thread.Sleep(ra.Next(cintMinWaitAttempt, Math.Max(cintMinWaitAttempt, cintMaxWaitAttempt)))
                         Dim objErrorHandler As New clsErrorHandler
                         Dim strMessage As String
                         strMessage = "clsSMTPEmail:  Email attempt " & intAttemptIndex & " on " & cstrSMTPServer(intIndex) & " failed." & vbCrLf & vbCrLf & _
@@ -263,6 +262,10 @@ Public Class clsSMTPEmail
 
         Catch ex As Exception
             Throw
+        Finally
+            ' Releases the attachment files and the server connections on every path.
+            If objMailMessage IsNot Nothing Then objMailMessage.Dispose()
+            If objSmtpClient IsNot Nothing Then objSmtpClient.Dispose()
         End Try
     End Function
 

@@ -756,11 +756,13 @@ Public Class clsDatabaseAccess
         If ds.HasChanges() = False Then Return 1 'if no changes to submit, do a success return value
 
         ' If we do have changes, we need to identify the provider type for processing
+        Dim cnSQL As SqlConnection = Nothing
+        Dim cnODBC As OdbcConnection = Nothing
         Try
 
             If pstrProviderType <> "ODBC" Then
 
-                Dim cnSQL As New SqlConnection(getConnectionString)
+                cnSQL = New SqlConnection(getConnectionString)
                 cnSQL.Open() 'We need to open the connection first, then attach it to the data adapter
                 Dim da As New SqlDataAdapter
 
@@ -780,7 +782,7 @@ Public Class clsDatabaseAccess
 
             Else
 
-                Dim cnODBC As New OdbcConnection(getConnectionString)
+                cnODBC = New OdbcConnection(getConnectionString)
                 cnODBC.Open() 'We need to open the connection first, then attach it to the data adapter
                 Dim da As New OdbcDataAdapter
 
@@ -802,6 +804,10 @@ Public Class clsDatabaseAccess
             _updateDataSet = 0
             Throw
 
+        Finally
+            ' A failed update still releases its connection.
+            If cnSQL IsNot Nothing Then cnSQL.Dispose()
+            If cnODBC IsNot Nothing Then cnODBC.Dispose()
         End Try
 
     End Function
@@ -818,9 +824,10 @@ Public Class clsDatabaseAccess
     End Sub
 
     Private Sub _execStoredProc(ByRef pcmdSQL As SqlCommand)
+        Dim cnSQL As SqlConnection = Nothing
         Try
 
-            Dim cnSQL As New SqlConnection(getConnectionString)
+            cnSQL = New SqlConnection(getConnectionString)
 
             pcmdSQL.Connection = cnSQL
 
@@ -837,6 +844,8 @@ Public Class clsDatabaseAccess
 
             Throw
 
+        Finally
+            If cnSQL IsNot Nothing Then cnSQL.Dispose()
         End Try
     End Sub
     '=============================================================================================
@@ -850,12 +859,14 @@ Public Class clsDatabaseAccess
     End Function
 
     Private Function _execSQLStmt(ByVal pstrSQLStmt As String) As Integer
+        Dim cnSQL As SqlConnection = Nothing
+        Dim cnODBC As OdbcConnection = Nothing
 
         Try
             Dim intResult As Integer
 
             If (pstrProviderType <> "ODBC") Then
-                Dim cnSQL As New SqlConnection(getConnectionString)
+                cnSQL = New SqlConnection(getConnectionString)
                 Dim cmd As SqlCommand = cnSQL.CreateCommand()
 
                 cmd.CommandType = CommandType.Text
@@ -867,7 +878,7 @@ Public Class clsDatabaseAccess
                 cnSQL.Close()
 
             Else
-                Dim cnODBC As New OdbcConnection(getConnectionString)
+                cnODBC = New OdbcConnection(getConnectionString)
                 Dim cmd As OdbcCommand = cnODBC.CreateCommand()
 
                 cmd.CommandType = CommandType.Text
@@ -885,6 +896,9 @@ Public Class clsDatabaseAccess
 
             Throw
 
+        Finally
+            If cnSQL IsNot Nothing Then cnSQL.Dispose()
+            If cnODBC IsNot Nothing Then cnODBC.Dispose()
         End Try
     End Function
     '=============================================================================================

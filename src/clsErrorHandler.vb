@@ -111,7 +111,7 @@ Public Class clsErrorHandler
                 For Each vItem In ex.Data
                     de = vItem
                     sb.Append("   " & de.Key.ToString() & " : " & _
-                              de.Value.ToString() & vbCrLf)
+                              Convert.ToString(de.Value) & vbCrLf)
                 Next
 
             End If

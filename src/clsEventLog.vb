@@ -62,6 +62,8 @@ Public Class clsEventLog
 
         Catch Ex As Exception
             Return False
+        Finally
+            objEventLog.Dispose()
         End Try
 
     End Function

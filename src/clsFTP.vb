@@ -181,6 +181,8 @@ Public Class clsFTP
     ''' <history>
     ''' </history>
     Public Sub PutOneFile(ByVal sLocalFilePathAndName As String, ByVal TransferType As FTPTransferType)
+        Dim LocalStream As FileStream = Nothing
+        Dim RequestStream As Stream = Nothing
         Try
             _ManageCertificate()
 
@@ -196,8 +198,8 @@ Public Class clsFTP
             Dim BufferLength As Integer = 2048
             Dim Buffer(BufferLength) As Byte
             Dim ContentLength As Integer
-            Dim LocalStream As FileStream = FileInfo.OpenRead
-            Dim RequestStream As Stream = FtpWebReq.GetRequestStream()
+            LocalStream = FileInfo.OpenRead
+            RequestStream = FtpWebReq.GetRequestStream()
 
             'File reading
             ContentLength = LocalStream.Read(Buffer, 0, BufferLength)
@@ -212,6 +214,9 @@ Public Class clsFTP
 
         Catch ex As Exception
             Throw
+        Finally
+            If RequestStream IsNot Nothing Then RequestStream.Close()
+            If LocalStream IsNot Nothing Then LocalStream.Close()
         End Try
     End Sub
 
@@ -264,6 +269,8 @@ Public Class clsFTP
     ''' <param name="TransferType">File type:  binary or ascii</param>
     ''' <remarks></remarks>
     Public Sub GetOneFile(ByVal sRemoteFileName As String, ByVal sLocalFilePathAndName As String, ByVal TransferType As FTPTransferType)
+        Dim FtpWebResponse As FtpWebResponse = Nothing
+        Dim LocalStream As FileStream = Nothing
 
         Try
             _ManageCertificate()
@@ -271,7 +278,7 @@ Public Class clsFTP
             Dim sRemoteFilePathAndName As String = getHostAndPath() & sRemoteFileName
 
             Dim FtpWebReq As FtpWebRequest = _CreateFTPWebRequest(sRemoteFilePathAndName, m_sRemoteUser, m_sRemotePassword, m_bEnableSsl, (TransferType = FTPTransferType.Binary), "RETR", False)
-            Dim FtpWebResponse As FtpWebResponse = CType(FtpWebReq.GetResponse(), FtpWebResponse)
+            FtpWebResponse = CType(FtpWebReq.GetResponse(), FtpWebResponse)
             Dim RemoteStream As Stream = FtpWebResponse.GetResponseStream()
             Dim FileLength As Long = FtpWebResponse.ContentLength
 
@@ -279,7 +286,7 @@ Public Class clsFTP
             Dim BufferLength As Integer = 2048
             Dim ContentLength As Integer
             Dim Buffer(BufferLength) As Byte
-            Dim LocalStream As New FileStream(sLocalFilePathAndName, FileMode.Create)
+            LocalStream = New FileStream(sLocalFilePathAndName, FileMode.Create)
 
             'File reading
             ContentLength = RemoteStream.Read(Buffer, 0, BufferLength)
@@ -295,6 +302,10 @@ Public Class clsFTP
 
         Catch ex As Exception
             Throw
+        Finally
+            ' Closing the response also closes its stream.
+            If LocalStream IsNot Nothing Then LocalStream.Close()
+            If FtpWebResponse IsNot Nothing Then FtpWebResponse.Close()
         End Try
 
     End Sub
@@ -354,6 +365,7 @@ Public Class clsFTP
     Public Function GetFileList() As String()
 
         Dim StrList As New StringBuilder
+        Dim _ftpWebResponse As WebResponse = Nothing
 
         Try
             _ManageCertificate()
@@ -361,7 +373,7 @@ Public Class clsFTP
             Dim sRemoteFilePathAndName As String = getHostAndPath()
 
             Dim _ftpWebReq As FtpWebRequest = _CreateFTPWebRequest(sRemoteFilePathAndName, m_sRemoteUser, m_sRemotePassword, m_bEnableSsl, False, "NLST", False)
-            Dim _ftpWebResponse As WebResponse = _ftpWebReq.GetResponse
+            _ftpWebResponse = _ftpWebReq.GetResponse
             Dim _RemoteReader As New StreamReader(_ftpWebResponse.GetResponseStream)
 
             'Read file list and insert into MyList
@@ -380,10 +392,14 @@ Public Class clsFTP
             _RemoteReader.Close()
             _ftpWebResponse.Close()
 
-            Return StrList.ToString.Split(CType("<", Char))
+            ' An empty directory gives an empty array, not one empty name.
+            Return StrList.ToString.Split(New Char() {CType("<", Char)}, StringSplitOptions.RemoveEmptyEntries)
 
         Catch ex As Exception
             Throw
+        Finally
+            ' Closing the response also closes the reader's stream.
+            If _ftpWebResponse IsNot Nothing Then _ftpWebResponse.Close()
         End Try
 
     End Function
@@ -399,6 +415,7 @@ Public Class clsFTP
     Public Function GetDirectoryList() As String()
 
         Dim StrList As New StringBuilder
+        Dim _ftpWebResponse As WebResponse = Nothing
 
         Try
             _ManageCertificate()
@@ -406,7 +423,7 @@ Public Class clsFTP
             Dim sRemoteFilePathAndName As String = getHostAndPath()
 
             Dim _ftpWebReq As FtpWebRequest = _CreateFTPWebRequest(sRemoteFilePathAndName, m_sRemoteUser, m_sRemotePassword, m_bEnableSsl, False, "LIST", False)
-            Dim _ftpWebResponse As WebResponse = _ftpWebReq.GetResponse
+            _ftpWebResponse = _ftpWebReq.GetResponse
             Dim _RemoteReader As New StreamReader(_ftpWebResponse.GetResponseStream)
 
             'Read file list and insert into MyList
@@ -437,7 +454,8 @@ Public Class clsFTP
             FileOnly = GetFileList()
             lstfilesOnly = New List(Of String)
             For Each sFile As String In FileOnly
-                If Array.Exists(FilesAndDirs, Function(x As String) x.ToString.Contains(sFile)) Then
+                ' A LIST line ends with the entry's whole name.
+                If Array.Exists(FilesAndDirs, Function(x As String) x.ToString.EndsWith(" " & sFile)) Then
                     lstfilesOnly.Add(sFile)
                 End If
             Next
@@ -446,6 +464,8 @@ Public Class clsFTP
 
         Catch ex As Exception
             Throw
+        Finally
+            If _ftpWebResponse IsNot Nothing Then _ftpWebResponse.Close()
         End Try
 
     End Function
@@ -649,7 +669,7 @@ Public Class clsFTP
         Dim sTmp As String
 
         sTmp = m_sRemoteHost.Replace("/", "")
-        sTmp = m_sRemoteHost.Replace("\", "")
+        sTmp = sTmp.Replace("\", "")
         sTmp &= ":" & m_iRemotePort
 
         Dim sTmp2 As String

@@ -49,8 +49,11 @@ Public Class clsFileAccess
         fsOut = File.Open(outputPathAndFile, fileMode, System.IO.FileAccess.Write)
 
         srOut = New StreamWriter(fsOut)
-        srOut.WriteLine(fileContents)
-        srOut.Close()
+        Try
+            srOut.WriteLine(fileContents)
+        Finally
+            srOut.Close()
+        End Try
         srOut = Nothing
         fsOut = Nothing
 
@@ -61,7 +64,7 @@ Public Class clsFileAccess
                                         Optional ByVal errorDirPath As String = "", _
                                         Optional ByVal errorFileName As String = "") As Boolean
 
-        Dim fsOut As Stream
+        Dim fsOut As Stream = Nothing
         Dim srOut As StreamWriter
         Dim contents As String
 
@@ -70,7 +73,7 @@ Public Class clsFileAccess
 
         Try
 
-            fsOut = File.Open(errorDirPath & errorFileName, _
+            fsOut = File.Open(Path.Combine(errorDirPath, errorFileName), _
                                 System.IO.FileMode.Append, _
                                 System.IO.FileAccess.Write, _
                                 System.IO.FileShare.None)
@@ -95,6 +98,13 @@ Public Class clsFileAccess
             Return True
 
         Catch Ex2 As Exception
+            ' The file is released even when the write failed, so later calls can open it.
+            If fsOut IsNot Nothing Then
+                Try
+                    fsOut.Dispose()
+                Catch
+                End Try
+            End If
             Return False
 
         End Try

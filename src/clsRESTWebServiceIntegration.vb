@@ -191,8 +191,6 @@ Public Class clsRESTWebServiceIntegration
         Dim webResp As WebResponse
         Dim contentRangeString As String
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf _SSLResult)
-
             If _blnExpect100ContinueBehavior Then
                 System.Net.ServicePointManager.Expect100Continue = True
             Else
@@ -200,10 +198,12 @@ Public Class clsRESTWebServiceIntegration
             End If
 
 
-            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls12
+            System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls12
 
 
             Dim request As HttpWebRequest = HttpWebRequest.CreateHttp(uri)
+            ' Set on this request only, so the ignore flag never reaches other connections.
+            request.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf _SSLResult)
 
             request.Timeout = 120000
 
@@ -232,10 +232,11 @@ Public Class clsRESTWebServiceIntegration
                 Next
             End If
 
-            If method.ToUpper() = "POST" Or method.ToUpper() = "PATCH" Then
-                Dim oStream As Stream = request.GetRequestStream()
-                oStream.Write(bodyDataBytes, 0, bodyDataBytes.Length)
-                oStream.Close()
+            If method.ToUpper() = "POST" Or method.ToUpper() = "PATCH" Or method.ToUpper() = "PUT" Then
+                Using oStream As Stream = request.GetRequestStream()
+                    oStream.Write(bodyDataBytes, 0, bodyDataBytes.Length)
+                    oStream.Close()
+                End Using
             End If
 
             webResp = request.GetResponse()
@@ -292,14 +293,16 @@ Public Class clsRESTWebServiceIntegration
     End Function
 
     Private Function _sendRequest(ByRef uri As Uri, bodyDataBytes As Byte(), contentType As String, method As String, OAuthAccessToken As String, Optional HeaderDictionary As Dictionary(Of String, String) = Nothing, Optional ByRef pPageRange As PageRange = Nothing) As String
-        Dim strResults As String = String.Empty
+        ' A failed request or read returns Nothing, as the stream version does; "" is an empty reply.
+        Dim strResults As String = Nothing
         Dim stream As Stream = _sendRequestStream(uri, bodyDataBytes, contentType, method, OAuthAccessToken, HeaderDictionary, pPageRange)
         Try
             If Not IsNothing(stream) Then
-                Dim sr As StreamReader = New StreamReader(stream)
-                strResults = sr.ReadToEnd()
-                sr.Close()
-                stream.Close()
+                Using sr As StreamReader = New StreamReader(stream)
+                    strResults = sr.ReadToEnd()
+                    sr.Close()
+                    stream.Close()
+                End Using
             End If
         Catch oException As System.Exception
 

@@ -48,6 +48,8 @@ Public Class clsZip
 #Region "Add/Remove file"
     Public Sub MoveToArchive(ByVal fileToAdd As String, ByVal ReplaceIfExists As Boolean, ByVal MoveEvenIfReadOnly As Boolean)
         ' The file is archived first, so it is deleted only after AddToArchive has succeeded.
+        ' A file that AddToArchive leaves out, because its part exists, is kept.
+        If _zip.PartExists(_getPartURI(fileToAdd)) AndAlso Not ReplaceIfExists Then Return
         AddToArchive(fileToAdd, ReplaceIfExists)
         'If warn and remove, remove the file
         Try
@@ -64,6 +66,7 @@ Public Class clsZip
         End Try
     End Sub
     Public Sub MoveToArchive(ByVal fileToAdd As String, ByVal ReplaceIfExists As Boolean)
+        If _zip.PartExists(_getPartURI(fileToAdd)) AndAlso Not ReplaceIfExists Then Return
         AddToArchive(fileToAdd, ReplaceIfExists)
         File.Delete(fileToAdd)
     End Sub
@@ -93,7 +96,9 @@ Public Class clsZip
                                                       CompressionOption.Normal)
         ' copy the data into the part stream file
         Dim unit As Byte() = File.ReadAllBytes(fileToAdd)
-        zipPart.GetStream.Write(unit, 0, unit.Length)
+        Using partStream As Stream = zipPart.GetStream
+            partStream.Write(unit, 0, unit.Length)
+        End Using
     End Sub
     'Deleting a file from the archive
     Public Sub DeleteFromArchive(ByVal fileToDelete As String)
@@ -158,8 +163,10 @@ Public Class clsZip
             If bytesRead = 0 Then Exit Do
             totalRead += bytesRead
         Loop
+        partStream.Close()
         ' Extract to current folder or Folder if it was present
-        outFileName = outFileName.Replace("_", " ")
+        ' The part name, unescaped, is the archived file's own name.
+        outFileName = Uri.UnescapeDataString(outFileName)
         ' An empty Folder extracts next to the archive file.
         If Folder.Length = 0 Then
             File.WriteAllBytes(_getExtractPath(GetDirectoryName(_ZipFilePathAndName), outFileName), output)

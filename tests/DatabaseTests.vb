@@ -28,6 +28,27 @@ Public Class DatabaseAccessTests
     End Sub
 
     <Fact>
+    Public Sub FailedStatementsAndUpdatesCloseTheirConnections()
+        Dim db As New clsDatabaseAccess("SampleDB")
+        db.execSQLStmt("DROP TABLE IF EXISTS nokey")
+        db.execSQLStmt("CREATE TABLE nokey (name VARCHAR(20))")
+        db.execSQLStmt("INSERT INTO nokey VALUES ('Ann')")
+        Dim ds As DataSet = db.getDataSet("SELECT name FROM nokey", "NoKey")
+        ds.Tables("NoKey").Rows(0)("name") = "Bea"
+
+        Dim before As Integer = OpenSessions(db)
+        Assert.ThrowsAny(Of Exception)(Function() db.execSQLStmt("SELECT * FROM no_such_table"))
+        Assert.ThrowsAny(Of Exception)(Function() db.updateDataSet(ds))
+        Assert.Equal(before, OpenSessions(db))
+    End Sub
+
+    ''' <summary>The server's count of open sessions, read once the closed ones are gone.</summary>
+    Private Shared Function OpenSessions(db As clsDatabaseAccess) As Integer
+        Threading.Thread.Sleep(500)
+        Return CInt(db.getDataTable("SHOW STATUS LIKE 'Threads_connected'").Rows(0)("Value"))
+    End Function
+
+    <Fact>
     Public Sub SqlConnectionFollowsTheSection()
         Dim cs As String = New clsDatabaseAccess("SampleSqlDB").getSQLDBConnection().ConnectionString
         Assert.Contains("Data Source=127.0.0.1,1", cs)

@@ -26,11 +26,13 @@ Public Class ErrorHandlerTests
         Dim app As String = Unique("EhMail")
         Dim ex As Exception = Raised("mail me")
         ex.Data.Add("OrderId", "42")
+        ex.Data.Add("Empty", Nothing)
         Call New clsErrorHandler(app).ProcessError(clsErrorHandler.Action.File_SendEmail, ex)
         Dim mail As String = Mails("Subject: Error - " & app).Single()
         Assert.Contains("X-MailFrom: obranex@localhost", mail)
         Assert.Contains("X-RcptTo: support@localhost", mail)
         Assert.Contains("OrderId : 42", mail)
+        Assert.Contains("Empty : ", mail)
         Assert.Empty(LogEntries("OBRANEX", app))
     End Sub
 
@@ -133,6 +135,12 @@ Public Class SMTPEmailTests
         Assert.True(mailer.SendSMTPMail("from@localhost", "a@localhost", subject, "body"))
         Assert.Single(Mails("Subject: " & subject))
         Assert.Contains(LogEntries("OBRANEX", "ErrorHandlerGeneric"), Function(e) e.Message.Contains("Email attempt 1 on 127.0.0.2 failed") AndAlso e.Message.Contains(subject))
+    End Sub
+
+    <Fact>
+    Public Sub MinimumWaitAboveMaximumIsWaitedAndFailureReturned()
+        Dim mailer As New clsSMTPEmail("127.0.0.2", 5001, 5000, 1, True)
+        Assert.False(mailer.SendSMTPMail("from@localhost", "a@localhost", Unique("Wait"), "body"))
     End Sub
 
     <Fact>

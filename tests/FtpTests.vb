@@ -49,6 +49,23 @@ Public Class FtpTests
     End Sub
 
     <Fact>
+    Public Sub ListingsMatchWholeNamesAndEmptyDirectoriesListNothing()
+        Dim dir As String = Unique("ftpdir")
+        Dim ftp As New clsFTP("SampleFTP")
+        ftp.CreateDirectory(dir)
+        Dim inner As New clsFTP("127.0.0.1", dir, "obranexftp", "obranexftp", 2121)
+        Assert.Empty(inner.GetFileList())
+        Assert.Empty(inner.GetDirectoryList())
+
+        inner.CreateDirectory("sub_dir")
+        inner.PutOneFile("sub", New MemoryStream(Data), clsFTP.FTPTransferType.Binary)
+        Assert.Equal({"sub_dir"}, inner.GetDirectoryList())
+        inner.DeleteFile("sub")
+        inner.RemoveDirectory("sub_dir")
+        ftp.RemoveDirectory(dir)
+    End Sub
+
+    <Fact>
     Public Sub MissingRemoteFileThrows()
         Dim ftp As New clsFTP("127.0.0.1", "", "obranexftp", "obranexftp", 2121)
         Assert.Throws(Of System.Net.WebException)(Function() ftp.GetOneFile_CreateStream("no_such_file.bin", clsFTP.FTPTransferType.Binary))

@@ -51,6 +51,15 @@ Public Class RestTests
     End Sub
 
     <Fact>
+    Public Sub PutSendsItsBody()
+        Dim served As Task(Of Received) = Serve(200, "")
+        Assert.Equal("", New clsRESTWebServiceIntegration().sendRequest(Url, "{""id"":7}", "application/json", "PUT", ""))
+        Assert.True(served.Wait(5000))
+        Assert.Equal("PUT", served.Result.Method)
+        Assert.Equal("{""id"":7}", served.Result.Body)
+    End Sub
+
+    <Fact>
     Public Sub SendsHeadersAndPageRangeAndReadsItemRange()
         Dim rest As New clsRESTWebServiceIntegration()
         Dim range As New PageRange With {.Specifier = "items", .LowRange = 0, .HighRange = 24}
@@ -73,7 +82,7 @@ Public Class RestTests
         Dim rest As New clsRESTWebServiceIntegration()
         rest.additionalExceptionInfo = Unique("info")
         Dim served As Task(Of Received) = Serve(404, "missing " & rest.additionalExceptionInfo)
-        Assert.Equal("", rest.sendRequest(Url, "x", "text/plain", "POST", ""))
+        Assert.Null(rest.sendRequest(Url, "x", "text/plain", "POST", ""))
         served.Wait()
         Dim mail As String = Mails("Subject: Error - ErrorHandlerGeneric", "missing " & rest.additionalExceptionInfo).Single()
         Assert.Contains("Additional Info:  : " & rest.additionalExceptionInfo, mail)
@@ -81,7 +90,7 @@ Public Class RestTests
         rest.suppressExceptionNotifications = True
         rest.additionalExceptionInfo = Unique("quiet")
         served = Serve(404, "missing " & rest.additionalExceptionInfo)
-        Assert.Equal("", rest.sendRequest(Url, "x", "text/plain", "POST", ""))
+        Assert.Null(rest.sendRequest(Url, "x", "text/plain", "POST", ""))
         served.Wait()
         Assert.Empty(Mails(rest.additionalExceptionInfo))
         Assert.Contains(LogEntries("OBRANEX", "ErrorHandlerGeneric"), Function(e) e.Message.Contains("missing " & rest.additionalExceptionInfo))
@@ -89,11 +98,14 @@ Public Class RestTests
 
     <Fact>
     Public Sub SelfSignedHttpsIsRefusedUnlessIgnored()
+        ServicePointManager.ServerCertificateValidationCallback = Nothing
         Dim strict As New clsRESTWebServiceIntegration(False, True)
         strict.additionalExceptionInfo = Unique("tls")
-        Assert.Equal("", strict.sendRequest("https://127.0.0.1:18443/", "", "", "GET", ""))
+        Assert.Null(strict.sendRequest("https://127.0.0.1:18443/", "", "", "GET", ""))
         Assert.Single(Mails(strict.additionalExceptionInfo))
         Assert.Contains("<HTML>", New clsRESTWebServiceIntegration(True, True).sendRequest("https://127.0.0.1:18443/", "", "", "GET", ""))
+        ' The ignore flag stays with the class's own requests.
+        Assert.Throws(Of WebException)(Function() WebRequest.Create("https://127.0.0.1:18443/").GetResponse())
     End Sub
 
 End Class
