@@ -9,7 +9,7 @@ Public Class clsFTP
 #Region "Properties declaration"
     ' Remote host info.
     Private m_sRemoteHost As String
-    Private m_iRemotePort As Object
+    Private m_iRemotePort As Integer
     Private m_sRemotePath As String
     Private m_sRemoteUser As String
     Private m_sRemotePassword As String
@@ -26,7 +26,7 @@ Public Class clsFTP
 #Region " Constructor / Desctructor "
 
     ''' <summary>
-    ''' FTP Constructor--TESTED WIP
+    ''' FTP Constructor
     ''' </summary>
     ''' <param name="pstrAppName"></param>
     ''' <remarks></remarks>
@@ -54,7 +54,7 @@ Public Class clsFTP
     End Sub
 
     ''' <summary>
-    ''' FTP Constructor--TESTED WIP -- Overload to support FTPS
+    ''' FTP Constructor -- Overload to support FTPS
     ''' </summary>
     ''' <param name="pstrAppName"></param>
     ''' <param name="isEnableSSL"></param>
@@ -66,7 +66,7 @@ Public Class clsFTP
     End Sub
 
     ''' <summary>
-    ''' FTP Constructor--TESTED WIP
+    ''' FTP Constructor
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New(ByVal sRemoteHost As String,
@@ -83,7 +83,7 @@ Public Class clsFTP
     End Sub
 
     ''' <summary>
-    ''' FTP Constructor--TESTED WIP -- Overload to support FTPS
+    ''' FTP Constructor -- Overload to support FTPS
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New(ByVal sRemoteHost As String,
@@ -280,7 +280,6 @@ Public Class clsFTP
             Dim FtpWebReq As FtpWebRequest = _CreateFTPWebRequest(sRemoteFilePathAndName, m_sRemoteUser, m_sRemotePassword, m_bEnableSsl, (TransferType = FTPTransferType.Binary), "RETR", False)
             FtpWebResponse = CType(FtpWebReq.GetResponse(), FtpWebResponse)
             Dim RemoteStream As Stream = FtpWebResponse.GetResponseStream()
-            Dim FileLength As Long = FtpWebResponse.ContentLength
 
             'Read RemoteStream and write in file
             Dim BufferLength As Integer = 2048
@@ -393,7 +392,7 @@ Public Class clsFTP
             _ftpWebResponse.Close()
 
             ' An empty directory gives an empty array, not one empty name.
-            Return StrList.ToString.Split(New Char() {CType("<", Char)}, StringSplitOptions.RemoveEmptyEntries)
+            Return StrList.ToString.Split(New Char() {"<"c}, StringSplitOptions.RemoveEmptyEntries)
 
         Catch ex As Exception
             Throw
@@ -450,12 +449,12 @@ Public Class clsFTP
             Dim FileOnly() As String
             Dim lstfilesOnly As List(Of String)
 
-            FilesAndDirs = StrList.ToString.Split(CType("<", Char))
+            FilesAndDirs = StrList.ToString.Split("<"c)
             FileOnly = GetFileList()
             lstfilesOnly = New List(Of String)
             For Each sFile As String In FileOnly
                 ' A LIST line ends with the entry's whole name.
-                If Array.Exists(FilesAndDirs, Function(x As String) x.ToString.EndsWith(" " & sFile)) Then
+                If Array.Exists(FilesAndDirs, Function(x As String) x.EndsWith(" " & sFile)) Then
                     lstfilesOnly.Add(sFile)
                 End If
             Next
@@ -540,8 +539,6 @@ Public Class clsFTP
             Dim _ftpStream As Stream = _ftpWResp.GetResponseStream
             Dim _ftpsReader As StreamReader = New StreamReader(_ftpStream)
             sResult = _ftpsReader.ReadToEnd
-
-            Dim _fileLength As Long = _ftpWResp.ContentLength
 
             _ftpsReader.Close()
             _ftpStream.Close()
@@ -666,21 +663,21 @@ Public Class clsFTP
 
     Private Function getHostAndPath() As String
         'Format all host and path of any '/' or '\'
-        Dim sTmp As String
+        Dim sHost As String
 
-        sTmp = m_sRemoteHost.Replace("/", "")
-        sTmp = sTmp.Replace("\", "")
-        sTmp &= ":" & m_iRemotePort
+        sHost = m_sRemoteHost.Replace("/", "")
+        sHost = sHost.Replace("\", "")
+        sHost &= ":" & m_iRemotePort
 
-        Dim sTmp2 As String
+        Dim sPath As String
 
-        sTmp2 = m_sRemotePath.Replace("/", "")
-        sTmp2 = m_sRemotePath.Replace("\", "")
+        sPath = m_sRemotePath.Replace("/", "")
+        sPath = m_sRemotePath.Replace("\", "")
 
         If m_sRemotePath.Length = 0 Then
-            Return "ftp://" & sTmp & "/"
+            Return "ftp://" & sHost & "/"
         Else
-            Return "ftp://" & sTmp & "/" & sTmp2 & "/"
+            Return "ftp://" & sHost & "/" & sPath & "/"
         End If
     End Function
 
