@@ -81,7 +81,7 @@ Public Class clsErrorHandler
         Dim strCustomMsg As String = ""
         Dim sb As New StringBuilder
 
-        If ErrOption < 1 Then ErrOption = 9 'Default log option
+        If ErrOption < 1 Then ErrOption = Action.EventLog_File_SendEmail 'Default log option
 
         '   Append custom message
         If Not strMessage = Nothing Then
@@ -89,7 +89,7 @@ Public Class clsErrorHandler
         End If
 
         '   Email Error --  options 5, 6, 8, 9 [5+4 third digit = 5, +2 second digit = 7, +1 first digit = 8]
-        If ErrOption >= 5 Then
+        If ErrOption >= Action.SendEmail Then
 
             '   Construct email content
             sb.Append(strCustomMsg & ex.ToString & vbCrLf & vbCrLf)
@@ -106,10 +106,8 @@ Public Class clsErrorHandler
                 '   each to the specified
                 '   output StringBuilder object
                 Dim de As DictionaryEntry
-                Dim vItem As DictionaryEntry
 
-                For Each vItem In ex.Data
-                    de = vItem
+                For Each de In ex.Data
                     sb.Append("   " & de.Key.ToString() & " : " & _
                               Convert.ToString(de.Value) & vbCrLf)
                 Next
@@ -135,28 +133,28 @@ Public Class clsErrorHandler
             If Not objEmail.SendSMTPMail(cstrEmailFrom, cstrEmailTo, "Error - " & cstrAppName, sb.ToString()) Then
                 strErrMsg = "SendSMTPMail Error;  "
             End If
-            ErrOption = ErrOption - 5
+            ErrOption = ErrOption - Action.SendEmail
             objEmail = Nothing
 
         End If
 
         '   File Error -- options 3, 4, 8, 9 [3+2 second digit = 5, +1 first digit = 6]
-        If ErrOption >= 3 Then
+        If ErrOption >= Action.File Then
             objFileAccess = New clsFileAccess
             If Not objFileAccess.WriteToErrorFile(ex, strMessage, cstrFilePath, cstrErrFileName) Then
                 strErrMsg &= "writeFile Error;  "
             End If
-            ErrOption = ErrOption - 3
+            ErrOption = ErrOption - Action.File
             objFileAccess = Nothing
         End If
 
         '   Event Log Error -- options 1, 2, 4, 6 [1+1 first digit = 2]
-        If ErrOption >= 1 Then
+        If ErrOption >= Action.EventLog Then
             objEventLog = New clsEventLog
             If Not objEventLog.WriteToEventLog(strCustomMsg & ex.ToString, cstrAppName, EventLogEntryType.Error, cstrEventLogName) Then
                 strErrMsg &= "writeEvent Error;  "
             End If
-            ErrOption = ErrOption - 1
+            ErrOption = ErrOption - Action.EventLog
             objEventLog = Nothing
         End If
 
