@@ -57,8 +57,7 @@ Public Class DatabaseAccess_Safe
             ex.Data.Clear()
             ex.Data.Add("Configuration Key", dbConfigName)
             _errHandler.ProcessError(ex, _assembly_info, _class_name)
-            Dim myEx As New Database_Exception(True)
-            Throw myEx
+            Throw New Database_Exception(True)
         Finally
             If Not dataConn Is Nothing Then
                 ' Closes only a connection that is not already closed.

@@ -93,11 +93,10 @@ Public Class ErrorHandler_Helper
             Dim asb As Assembly = Me.GetType().Assembly
             ' The result has the form "FullName,CodeBase,Location" for the assembly that defines
             ' this helper's runtime type.
-            Dim s As String = String.Format("{0},{1},{2}", _
+            Return String.Format("{0},{1},{2}", _
                                             asb.FullName, _
                                             asb.CodeBase, _
                                             asb.Location)
-            Return s
         End Get
     End Property
 

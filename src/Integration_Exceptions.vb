@@ -10,15 +10,14 @@ Public MustInherit Class Base_Exception
         MyBase.New(msg)
     End Sub
     ''' <summary>
-    ''' "HasProcessed" must match ErrorHandler_Helper.HAS_PROCESSED. A True flag makes
-    ''' ErrorHandler_Helper log this exception without emailing. Clearing Data first removes any
-    ''' earlier value.
+    ''' A True flag makes ErrorHandler_Helper log this exception without emailing. Clearing Data
+    ''' first removes any earlier value.
     ''' </summary>
     Public Sub New(ByVal msg As String, ByVal isHasProcessed As Boolean)
         MyBase.New(msg)
         If (isHasProcessed) Then
             Me.Data.Clear()
-            Me.Data.Add("HasProcessed", Boolean.TrueString)
+            Me.Data.Add(ErrorHandler_Helper.HAS_PROCESSED, Boolean.TrueString)
         End If
     End Sub
 
