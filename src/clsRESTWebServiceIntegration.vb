@@ -158,18 +158,18 @@ Public Class clsRESTWebServiceIntegration
 
     Public Function sendRequest_Stream(ByRef URL As String, bodyData As String, contentType As String, HTTPMethod As String, OAuthAccessToken As String) As Stream
         Dim uri As New Uri(URL)
-        Dim bodyDataByteArry As Byte() = _byteArray(bodyData)
+        Dim bodyDataByteArray As Byte() = _byteArray(bodyData)
 
         Dim pPageRange As PageRange = Nothing
-        Return _sendRequestStream(uri, bodyDataByteArry, contentType, HTTPMethod, OAuthAccessToken, Nothing, pPageRange)
+        Return _sendRequestStream(uri, bodyDataByteArray, contentType, HTTPMethod, OAuthAccessToken, Nothing, pPageRange)
     End Function
 
     Public Function sendRequest(ByRef URL As String, bodyData As String, contentType As String, HTTPMethod As String, OAuthAccessToken As String) As String
         Dim uri As New Uri(URL)
-        Dim bodyDataByteArry As Byte() = _byteArray(bodyData)
+        Dim bodyDataByteArray As Byte() = _byteArray(bodyData)
 
         Dim pPageRange As PageRange = Nothing
-        Return _sendRequest(uri, bodyDataByteArry, contentType, HTTPMethod, OAuthAccessToken, Nothing, pPageRange)
+        Return _sendRequest(uri, bodyDataByteArray, contentType, HTTPMethod, OAuthAccessToken, Nothing, pPageRange)
     End Function
 
     Public Function sendRequest_Stream(ByRef URL As String, bodyData As String, contentType As String, HTTPMethod As String, OAuthAccessToken As String, HeaderDictionary As Dictionary(Of String, String), Optional ByRef pPageRange As PageRange = Nothing) As Stream

@@ -93,11 +93,11 @@ Public Class clsZip
                               ByVal Compression As CompressionOption, _
                               ByVal fileToAdd As String)
         Dim zipPart As PackagePart = _zip.CreatePart(partURI, contentType, _
-                                                      CompressionOption.Normal)
+                                                      Compression)
         ' copy the data into the part stream file
-        Dim unit As Byte() = File.ReadAllBytes(fileToAdd)
+        Dim fileBytes As Byte() = File.ReadAllBytes(fileToAdd)
         Using partStream As Stream = zipPart.GetStream
-            partStream.Write(unit, 0, unit.Length)
+            partStream.Write(fileBytes, 0, fileBytes.Length)
         End Using
     End Sub
     'Deleting a file from the archive
@@ -108,8 +108,7 @@ Public Class clsZip
     End Sub
 
     Private Function _getPartURI(ByVal fileName As String) As Uri
-        Dim partUri As Uri = PackUriHelper.CreatePartUri(New Uri(fileName, UriKind.Relative))
-        Return partUri
+        Return PackUriHelper.CreatePartUri(New Uri(fileName, UriKind.Relative))
     End Function
 
 #End Region
