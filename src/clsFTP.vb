@@ -445,7 +445,6 @@ Public Class clsFTP
             _ftpWebResponse.Close()
 
             Dim FilesAndDirs() As String
-            Dim DirOnly() As String
             Dim FileOnly() As String
             Dim lstfilesOnly As List(Of String)
 
